@@ -148,6 +148,70 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
+    ''' Runs a console program through ConPty and returns its lines, cleaned the way
+    ''' RunChkdskWithConPty cleans them. Each line with a percentage is reported with that
+    ''' percentage and the line's own text.
+    ''' </summary>
+    Private Function RunConPtyLines(program As String, arguments As String, progressCallback As Action(Of Integer, String)) As List(Of String)
+        AppendLog($"{program} {arguments} (console code page {GetConsoleCodePage()})")
+        Dim lines As New List(Of String)
+        Dim lineBuilder As New StringBuilder()
+        Using pty As New ConPty()
+            pty.Start(program, arguments)
+            Dim exited As Boolean
+            Dim chunk As String
+            Do
+                exited = pty.HasExited
+                chunk = pty.Read()
+                ' A last empty character ends the line that is still open once the program ended.
+                For Each c As Char In If(exited AndAlso chunk.Length = 0, ControlChars.Lf, chunk)
+                    If c = ControlChars.Cr OrElse c = ControlChars.Lf Then
+                        Dim line As String = RemoveAnsiEscapeSequences(lineBuilder.ToString().Trim()).Trim()
+                        lineBuilder.Clear()
+                        If line.Length > 0 Then
+                            lines.Add(line)
+                            Dim percent = ParseProgress(line)
+                            If percent >= 0 Then progressCallback?.Invoke(percent, line)
+                        End If
+                    ElseIf Not Char.IsControl(c) Then
+                        lineBuilder.Append(c)
+                    End If
+                Next
+                If chunk.Length = 0 AndAlso Not exited Then Thread.Sleep(10)
+            Loop Until exited AndAlso chunk.Length = 0
+        End Using
+        Return lines
+    End Function
+
+    ''' <summary>
+    ''' Runs sfc /scannow; output is set to SFC's closing result line.
+    ''' </summary>
+    Private Sub RunSfcWithConPty(progressCallback As Action(Of Integer, String), ByRef output As String)
+        output = ExtractSfcResultLine(RunConPtyLines("sfc.exe", "/scannow", progressCallback))
+    End Sub
+
+    ''' <summary>
+    ''' SFC's result is its last "Windows Resource Protection" line, else its last line without a
+    ''' percentage.
+    ''' </summary>
+    Private Function ExtractSfcResultLine(lines As List(Of String)) As String
+        Return If(lines.LastOrDefault(Function(line) line.StartsWith("Windows Resource Protection", StringComparison.OrdinalIgnoreCase)), LastResultLine(lines))
+    End Function
+
+    ''' <summary>
+    ''' strNoCorruptionDetected when DISM reports no component store corruption, else DISM's
+    ''' closing line.
+    ''' </summary>
+    Private Function ExtractDismResultLine(lines As List(Of String)) As String
+        If lines.Any(Function(line) line.IndexOf("No component store corruption detected", StringComparison.OrdinalIgnoreCase) >= 0) Then Return strNoCorruptionDetected
+        Return LastResultLine(lines)
+    End Function
+
+    Private Function LastResultLine(lines As List(Of String)) As String
+        Return If(lines.LastOrDefault(Function(line) ParseProgress(line) < 0), "")
+    End Function
+
+    ''' <summary>
     ''' Removes ANSI escape sequences from text (cursor movement, colors, etc.)
     ''' </summary>
     Private Function RemoveAnsiEscapeSequences(text As String) As String
@@ -350,7 +414,7 @@ Partial Public Class frmMain
         ' 1: Stop the WMI service
         Try
             Me.Invoke(Sub()
-                          UpdateProgressBar(node, 10, strStoppingServicesClose)
+                          UpdateProgressBar(node, 10, strStoppingServices)
                       End Sub)
 
             Dim ctrl As ServiceController = New ServiceControllerExtended.ServiceControllerEx("winmgmt")
@@ -367,7 +431,7 @@ Partial Public Class frmMain
         ' 2: Manual reset repository
         Try
             Me.Invoke(Sub()
-                          UpdateProgressBar(node, 30, strResettingRepository)
+                          UpdateProgressBar(node, 30, strRemovingRepository)
                       End Sub)
 
             Dim repository = Environment.SystemDirectory & "\Wbem\Repository"
@@ -406,7 +470,7 @@ Partial Public Class frmMain
 
         ' 4: Reset the repository
         Me.Invoke(Sub()
-                      UpdateProgressBar(node, 70, strReinstallingComponentsConfigurations)
+                      UpdateProgressBar(node, 70, strResetRepository)
                   End Sub)
         ' The reset may take up to 120 s.
         Dim success_1 = RunWinmgmtCommand("/resetrepository", 120000)
@@ -415,7 +479,7 @@ Partial Public Class frmMain
 
         ' 5: Re-register the WMI DLLs
         Me.Invoke(Sub()
-                      UpdateProgressBar(node, 75, strRebuildingRepository)
+                      UpdateProgressBar(node, 75, strRegisteringDlls)
                   End Sub)
         ReRegisterWbemDLL(Environment.SystemDirectory & "\Wbem")
         ' On 64-bit Windows the 32-bit copies in the SystemX86 folder are registered too.
@@ -427,7 +491,7 @@ Partial Public Class frmMain
 
         ' 6: Recompile the MOF files
         Me.Invoke(Sub()
-                      UpdateProgressBar(node, 85, strRebuildingRepository)
+                      UpdateProgressBar(node, 85, strCompilingMofs)
                   End Sub)
         ' MOF files are recompiled only from the native Wbem folder, top level only.
         RecompileMofFiles(Environment.SystemDirectory & "\Wbem")
@@ -540,7 +604,7 @@ Partial Public Class frmMain
 
         Dim updateAction As Action = Sub()
                                          Try
-
+                                             txbLogs.AppendText(logEntry & Environment.NewLine)
                                          Catch
                                          End Try
                                      End Sub
@@ -675,7 +739,7 @@ Partial Public Class frmMain
     End Sub
 #End Region
 
-    Private Sub at1ClickingCleaner_AfterCheck(sender As Object, e As AdvTreeCellEventArgs)
+    Private Sub at1ClickingCleaner_AfterCheck(sender As Object, e As AdvTreeCellEventArgs) Handles at1ClickFixer.AfterCheck
         ' Events raised while the tree is being filled are ignored, so the stored options are not
         ' overwritten.
         If isInitialized = False Then Exit Sub

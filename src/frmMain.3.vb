@@ -24,7 +24,7 @@ Partial Public Class frmMain
 
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Appendlog("Chkdsk scan completed.")
-                                      Return (True, strNoProblem)
+                                      Return (True, strNoProblemsFound)
 
                                   Catch ex As Exception
                                       Appendlog($"Chkdsk scan failed: {ex.Message}")
@@ -63,10 +63,10 @@ Partial Public Class frmMain
                                       ' True.
                                       If String.IsNullOrEmpty(queryResult) Then
                                           Appendlog("All volumes: Healthy")
-                                          Return (True, strHealthy)
+                                          Return (True, strAllVolumesHealthy)
                                       Else
                                           Appendlog($"Volume scan result: {queryResult}")
-                                          Return (True, strProblemFixed)
+                                          Return (True, strFixCompleted)
                                       End If
 
                                   Catch ex As Exception
@@ -117,12 +117,12 @@ Partial Public Class frmMain
 
                                       If networkOK Then
                                           Appendlog("Network check: Connected normally.")
-                                          Return (True, strConnectedNormally)
+                                          Return (True, strNetworkHealthy)
                                       Else
                                           Appendlog("Network check: Connected problem.")
                                           ' A connection problem is still a completed check and
                                           ' returns True. False is kept for exceptions.
-                                          Return (True, strConnectedProblem)
+                                          Return (True, strNoNetwork)
                                       End If
 
                                   Catch ex As Exception
@@ -194,7 +194,7 @@ Partial Public Class frmMain
                                       ' message.
                                       If fileAssociationsOK AndAlso checkRegistryOK AndAlso allOK Then
                                           Appendlog("File associations check: All associations are correct.")
-                                          Return (True, strProblemFixed)
+                                          Return (True, strFixCompleted)
                                       Else
                                           Appendlog("File associations check: Association errors detected.")
                                           Return (False, "File association errors detected.")
@@ -251,11 +251,11 @@ Partial Public Class frmMain
                                           ShellExecute.SetTaskBarOrStartMenuAsDefault()
                                           Invoke(Sub() RemoveProgressBar(node))
                                           Appendlog("Explorer shell check: Problem detected and fixed.")
-                                          Return (True, strProblemFixed)
+                                          Return (True, strFixCompleted)
                                       Else
                                           Invoke(Sub() RemoveProgressBar(node))
                                           Appendlog("Explorer shell check: No issues detected.")
-                                          Return (True, strNoProblem)
+                                          Return (True, strNoProblemsFound)
                                       End If
 
                                   Catch ex As Exception
@@ -289,7 +289,7 @@ Partial Public Class frmMain
 
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Appendlog("Folder permissions check completed.")
-                                      Return (True, strProblemFixed)
+                                      Return (True, strFixCompleted)
 
                                   Catch ex As Exception
                                       Appendlog($"Folder permissions check failed: {ex.Message}")
@@ -326,10 +326,10 @@ Partial Public Class frmMain
                                       ' with the fixed message.
                                       If (resultTempRegistry AndAlso resultTempSecurity AndAlso resultTempFolder) OrElse RegistryExtension.OpenWithIsShow Then
                                           Appendlog("Registry permissions check: Normal.")
-                                          Return (True, strNormal)
+                                          Return (True, strRegistryPermissionsHealthy)
                                       Else
                                           Appendlog("Registry permissions check: Problems detected.")
-                                          Return (True, strProblemFixed)
+                                          Return (True, strFixCompleted)
                                       End If
 
                                   Catch ex As Exception

@@ -33,6 +33,30 @@ Partial Public Class frmMain
     End Function
 
     ''' <summary>
+    ''' Run DISM /RestoreHealth on the component store and report its progress on the node
+    ''' </summary>
+    Private Function RunDismRestoreHealth(Node As DevComponents.AdvTree.Node) As (Success As Boolean, Message As String)
+        Try
+            AppendLog("DISM RestoreHealth started.")
+            Invoke(Sub() SetProgressBar(Node, 0, strScanning))
+
+            Dim strOutput As String = ExtractDismResultLine(RunConPtyLines("DISM.exe", "/Online /Cleanup-Image /RestoreHealth",
+                                                                           Sub(progress As Integer, text As String)
+                                                                               Invoke(Sub() UpdateProgressBar(Node, progress))
+                                                                           End Sub))
+
+            Invoke(Sub() RemoveProgressBar(Node))
+            AppendLog(String.Format("DISM RestoreHealth completed: {0}", strOutput))
+            Return (True, strOutput)
+
+        Catch ex As Exception
+            AppendLog(String.Format("DISM failed: {0}", ex.Message))
+            Invoke(Sub() RemoveProgressBar(Node))
+            Return (False, ex.Message)
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Check the WMI repository and repair it, first lightly, then heavily
     ''' </summary>
     Private Function CheckWmiHealth(Node As DevComponents.AdvTree.Node) As (Success As Boolean, Message As String)
@@ -180,7 +204,7 @@ Partial Public Class frmMain
                     End If
                 Next
             Catch ex As Exception
-                Return (False, New String() {ex.Message})
+                Return (False, ex.Message)
             End Try
 
             ' With no unhealthy volumes, the node is marked completed directly instead of

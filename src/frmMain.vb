@@ -53,7 +53,6 @@ Partial Public Class frmMain
 
     Private currentLogFilePath As String = ""
 
-    Private imgCompleted As Image
     ''' <summary>
     ''' Field initializers run in declaration order, so this must stay above the icon fields that
     ''' read it. If it were moved below them, those calls would receive 0. The one value serves as
@@ -76,6 +75,7 @@ Partial Public Class frmMain
     Private imgFolderPermissions As Image = ResizeImageByDPI(My.Resources.folderPremission, imageSize, imageSize)
     Private imgRegistryPermissions As Image = ResizeImageByDPI(My.Resources.registrypermission, imageSize, imageSize)
     Private imgFileExplorer As Image = ResizeImageByDPI(My.Resources.fileexplorer, imageSize, imageSize)
+    Private imgCompleted As Image = ResizeImageByDPI(SystemIcons.Information.ToBitmap(), imageSize, imageSize)
 
     'Languague
     Dim strFixCompleted As String = "Fix completed."
