@@ -52,7 +52,7 @@ Public Class ExplorerFixService
         For Each association In FolderAssociations
             Dim current As String
             Using key = Registry.ClassesRoot.OpenSubKey(association.Key)
-                current = key?.GetValue(association.Name)?.ToString()
+                current = key?.GetValue(association.Name, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)?.ToString()
             End Using
             If current IsNot Nothing AndAlso String.Equals(Environment.ExpandEnvironmentVariables(current), Environment.ExpandEnvironmentVariables(association.Value), StringComparison.OrdinalIgnoreCase) Then Continue For
             Dim valueName = $"HKEY_CLASSES_ROOT\{association.Key} {If(association.Name = "", "(Default)", association.Name)}"

@@ -64,7 +64,9 @@ Module Module_FixFileAssociations
             Dim fileActionKey As String = ""
             Dim commandKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(fileType.TypeFile & "\shell\open\command")
             If commandKey IsNot Nothing Then
-                fileActionKey = Environment.ExpandEnvironmentVariables(commandKey.GetValue("", "").ToString())
+                ' Read unexpanded, as Mono's registry mangles "%1" when it expands; the one expansion
+                ' happens here.
+                fileActionKey = Environment.ExpandEnvironmentVariables(commandKey.GetValue("", "", RegistryValueOptions.DoNotExpandEnvironmentNames).ToString())
                 commandKey.Close()
             End If
 
