@@ -25,15 +25,16 @@ Module Module_FixNetwork
     End Function
 
     ''' <summary>
-    ''' The text for an adapter that is not up. Windows lists a switched-off adapter as down, and
-    ''' one whose cable is unplugged as down with its medium disconnected (NotPresent here).
+    ''' The text for an adapter that is not up. Windows reports an adapter whose cable is unplugged
+    ''' (its medium disconnected) as Down, and one missing a component or a lower layer as NotPresent
+    ''' or LowerLayerDown; a switched-off adapter is not listed at all, so netsh tells of it.
     ''' </summary>
     Friend Function StatusText(status As OperationalStatus, isDisabled As Boolean, cableUnplugged As String, disabled As String, disconnected As String, down As String) As String
         If isDisabled Then Return disabled
         Select Case status
-            Case OperationalStatus.NotPresent, OperationalStatus.LowerLayerDown
-                Return cableUnplugged
             Case OperationalStatus.Down
+                Return cableUnplugged
+            Case OperationalStatus.NotPresent, OperationalStatus.LowerLayerDown
                 Return down
             Case Else
                 Return disconnected
