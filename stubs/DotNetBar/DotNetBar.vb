@@ -53,12 +53,12 @@ Namespace DevComponents.DotNetBar
             Set(value As Boolean)
                 If value = isExpanded Then Return
                 isExpanded = value
-                If value Then
-                    Height = expandedHeight
-                Else
-                    expandedHeight = Height
-                    Height = title.Height
-                End If
+                If value Then Height = expandedHeight Else expandedHeight = Height
+                ' The content is hidden rather than squeezed to no height, which Mono does not redraw.
+                For Each content In Controls.Cast(Of Control)().Where(Function(control) control IsNot title)
+                    content.Visible = value
+                Next
+                If Not value Then Height = title.Height
             End Set
         End Property
     End Class
