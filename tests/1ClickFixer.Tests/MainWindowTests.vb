@@ -70,6 +70,7 @@ Public Class MainWindowTests
             Dim logFile = Directory.GetFiles(Path.Combine(Application.StartupPath, "Logs"), "1ClickFixer_*.log").OrderBy(Function(name) File.GetLastWriteTime(name)).Last()
             Assert.Contains("Repair session finished.", File.ReadAllText(logFile))
 
+            driver.Control(Of DevComponents.DotNetBar.ExpandablePanel)("epLogs").Expanded = True
             driver.Control(Of Button)("btnXClearLogs").PerformClick()
             Assert.Equal("", driver.Logs())
 
