@@ -55,23 +55,7 @@ Module Module_FixFolderPermissions
     ''' is called once, before the first repair, when anything was found.
     ''' </summary>
     Public Function DetectAndRepairFolderPermissions(log As Action(Of String), repairing As Action) As (Integer, Integer)
-        Dim found = CommonFolders().Where(Function(folder) Not IsAccessible(folder)).ToList()
-        For Each folder In found
-            log?.Invoke($"Folder permission issue detected: {folder}")
-        Next
-        If found.Count = 0 Then Return (0, 0)
-
-        repairing?.Invoke()
-        Dim repaired = 0
-        For Each folder In found
-            If TakeOwnershipAndGrantFullControl(folder) Then
-                repaired += 1
-                log?.Invoke($"Folder permission repaired: {folder}")
-            Else
-                log?.Invoke($"Folder permission repair failed: {folder}")
-            End If
-        Next
-        Return (found.Count, repaired)
+        Return DetectAndRepair(CommonFolders(), "Folder", AddressOf IsAccessible, AddressOf TakeOwnershipAndGrantFullControl, log, repairing)
     End Function
 
 End Module

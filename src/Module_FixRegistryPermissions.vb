@@ -55,23 +55,7 @@ Module Module_FixRegistryPermissions
     ''' repairing is called once, before the first repair, when anything was found.
     ''' </summary>
     Public Function DetectAndRepairRegistryPermissions(repairing As Action, log As Action(Of String)) As (Integer, Integer)
-        Dim found = CommonKeys.Where(Function(keyName) Not IsWritable(keyName)).ToList()
-        For Each keyName In found
-            log?.Invoke($"Registry permission issue detected: HKCU\{keyName}")
-        Next
-        If found.Count = 0 Then Return (0, 0)
-
-        repairing?.Invoke()
-        Dim repaired = 0
-        For Each keyName In found
-            If TakeOwnershipAndGrantFullControl(keyName) Then
-                repaired += 1
-                log?.Invoke($"Registry permission repaired: HKCU\{keyName}")
-            Else
-                log?.Invoke($"Registry permission repair failed: HKCU\{keyName}")
-            End If
-        Next
-        Return (found.Count, repaired)
+        Return DetectAndRepair(CommonKeys, "HKCU registry", AddressOf IsWritable, AddressOf TakeOwnershipAndGrantFullControl, log, repairing)
     End Function
 
 End Module
