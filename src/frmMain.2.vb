@@ -163,7 +163,7 @@ Partial Public Class frmMain
             Do
                 exited = pty.HasExited
                 chunk = pty.Read()
-                ' A last empty character ends the line that is still open once the program ended.
+                ' Once the program has ended and nothing more waits, a line feed closes its last line.
                 For Each c As Char In If(exited AndAlso chunk.Length = 0, ControlChars.Lf, chunk)
                     If c = ControlChars.Cr OrElse c = ControlChars.Lf Then
                         Dim line As String = RemoveAnsiEscapeSequences(lineBuilder.ToString().Trim()).Trim()
