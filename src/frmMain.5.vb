@@ -120,7 +120,7 @@ Partial Public Class frmMain
 
     Private Sub sbHelp_Click(sender As Object, e As EventArgs) Handles sbHelp.Click
         If MessageBox.Show($"{strHelpText}{vbCrLf}{vbCrLf}{strOnlineHelp}?", appTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Information) = DialogResult.Yes Then
-            Process.Start(SoftwareInfo.OnlineHelpURL & OnlineHelpArticleFileName)
+            Process.Start(New ProcessStartInfo("explorer.exe", SoftwareInfo.OnlineHelpURL & OnlineHelpArticleFileName) With {.UseShellExecute = False})
         End If
     End Sub
 

@@ -85,4 +85,21 @@ Public Class MainWindowTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OnlineHelpOpensTheHelpAddressThroughExplorer()
+        Using driver As New FormDriver()
+            Dim watcher As New System.Windows.Forms.Timer With {.Interval = 100}
+            AddHandler watcher.Tick, Sub()
+                                         Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(form) TypeOf form IsNot frmMain)
+                                         box?.Controls.OfType(Of Button)().First(Function(button) button.Text.Replace("&", "") = "Yes").PerformClick()
+                                     End Sub
+            watcher.Start()
+            GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(driver.Control(Of Control)("sbHelp"), {EventArgs.Empty})
+            watcher.Stop()
+            FormDriver.Pump(Function() driver.Calls().Contains("explorer.exe"))
+            Assert.Matches("^explorer\.exe http://127\.0\.0\.1(:\d+)?/help/1-click-fixer-guide-in-windows-manager\.php$", driver.Calls().Trim())
+            Assert.True(driver.Form.Visible)
+        End Using
+    End Sub
+
 End Class
