@@ -91,6 +91,20 @@ Friend NotInheritable Class FormDriver
     End Sub
 
     ''' <summary>
+    ''' Does what shows a message box, and meanwhile hands the box, once it shows, to the answer.
+    ''' </summary>
+    Public Shared Sub AnswerMessageBox(answer As Action(Of Form), action As Action)
+        Using watcher As New System.Windows.Forms.Timer With {.Interval = 100}
+            AddHandler watcher.Tick, Sub()
+                                         Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(form) TypeOf form IsNot frmMain)
+                                         If box IsNot Nothing Then answer(box)
+                                     End Sub
+            watcher.Start()
+            action()
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Calls one of the form's own methods.
     ''' </summary>
     Public Function Invoke(name As String, ParamArray args As Object()) As Object

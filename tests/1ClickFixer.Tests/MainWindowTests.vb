@@ -43,16 +43,10 @@ Public Class MainWindowTests
     Public Sub StartWithNothingTickedShowsTheMessageOnly()
         Using driver As New FormDriver()
             Dim shown As String = Nothing
-            Dim watcher As New System.Windows.Forms.Timer With {.Interval = 100}
-            AddHandler watcher.Tick, Sub()
-                                         Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(form) TypeOf form IsNot frmMain)
-                                         If box Is Nothing Then Return
-                                         shown = box.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Select(Function(field) TryCast(field.GetValue(box), String)).FirstOrDefault(Function(text) text IsNot Nothing AndAlso text.StartsWith("Please"))
-                                         box.Close()
-                                     End Sub
-            watcher.Start()
-            driver.RunOnly()
-            watcher.Stop()
+            FormDriver.AnswerMessageBox(Sub(box)
+                                            shown = box.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Select(Function(field) TryCast(field.GetValue(box), String)).FirstOrDefault(Function(text) text IsNot Nothing AndAlso text.StartsWith("Please"))
+                                            box.Close()
+                                        End Sub, Sub() driver.RunOnly())
             Assert.Equal("Please select at least one item.", shown)
             Assert.Equal("", driver.Logs())
         End Using
@@ -88,14 +82,8 @@ Public Class MainWindowTests
     <Fact>
     Public Sub OnlineHelpOpensTheHelpAddressThroughExplorer()
         Using driver As New FormDriver()
-            Dim watcher As New System.Windows.Forms.Timer With {.Interval = 100}
-            AddHandler watcher.Tick, Sub()
-                                         Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(form) TypeOf form IsNot frmMain)
-                                         box?.Controls.OfType(Of Button)().First(Function(button) button.Text.Replace("&", "") = "Yes").PerformClick()
-                                     End Sub
-            watcher.Start()
-            GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(driver.Control(Of Control)("sbHelp"), {EventArgs.Empty})
-            watcher.Stop()
+            FormDriver.AnswerMessageBox(Sub(box) box.Controls.OfType(Of Button)().First(Function(button) button.Text.Replace("&", "") = "Yes").PerformClick(),
+                                        Sub() GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(driver.Control(Of Control)("sbHelp"), {EventArgs.Empty}))
             FormDriver.Pump(Function() driver.Calls().Contains("explorer.exe"))
             Assert.Matches("^explorer\.exe http://127\.0\.0\.1(:\d+)?/help/1-click-fixer-guide-in-windows-manager\.php$", driver.Calls().Trim())
             Assert.True(driver.Form.Visible)
