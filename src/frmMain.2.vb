@@ -371,10 +371,11 @@ Partial Public Class frmMain
                 .RedirectStandardError = True,
                 .CreateNoWindow = True
             })
-                ' The wait is capped at 15 s. WMI counts as healthy only with exit code 0 and a
-                ' caption containing "Windows"; any exception, such as wmic not being found, means
-                ' unhealthy.
+                ' The wait is capped at 15 s: a wmic still running then means unhealthy. WMI counts
+                ' as healthy only with exit code 0 and a caption containing "Windows"; any
+                ' exception, such as wmic not being found, means unhealthy.
                 Dim exited = p.WaitForExit(15000)
+                If Not exited Then Return False
                 Dim processOutput As String = p.StandardOutput.ReadToEnd()
                 Return p.ExitCode = 0 AndAlso processOutput.Contains("Windows")
             End Using

@@ -40,6 +40,17 @@ Public Class JobTests
             Assert.Contains("winmgmt /verifyrepository", driver.Calls())
             Assert.Contains("winmgmt /salvagerepository", driver.Calls())
             Assert.Contains("winmgmt /resetrepository", driver.Calls())
+
+            ' A wmic that answers but never ends, as its exit code comes through a pipe that no one
+            ' writes, is unhealthy once its 15 seconds are over.
+            driver.Answer("wmic", "Caption" & vbLf & "Microsoft Windows 11 Pro" & vbLf)
+            driver.Answer("winmgmt", "", 1)
+            Dim neverEnds = Path.Combine(driver.State, "wmic.exit")
+            File.Delete(neverEnds)
+            Process.Start("mkfifo", $"""{neverEnds}""").WaitForExit()
+            driver.RunOnly("rebuildwmi")
+            Assert.Equal("Repair completed. Please restart.", driver.Result("rebuildwmi"))
+            File.WriteAllText(neverEnds, "0")
         End Using
     End Sub
 
