@@ -15,18 +15,19 @@ Partial Public Class frmMain
 
         Try
             pty = New ConPty()
+            ' The /r and /f runs only schedule a check, as the system drive is in use: the piped Y
+            ' answers chkdsk's question whether to schedule it. Stage parsing is skipped for them and
+            ' the result text is replaced after parsing.
+            Dim isScheduled = (args = "/r" OrElse args = "/f")
             ' Code page 437 is set in the same PowerShell session before chkdsk runs. The patterns
             ' below match English stage and progress text.
-            pty.Start("powershell.exe", $"-NoProfile -Command ""chcp 437 | Out-Null; chkdsk C: {args}""")
+            pty.Start("powershell.exe", $"-NoProfile -Command ""chcp 437 | Out-Null; {If(isScheduled, "'Y' | ", "")}chkdsk C: {args}""")
 
             Dim lineBuilder As New StringBuilder()
             Dim allOutput As New StringBuilder()
             Dim currentStage As String = ""
             Dim currentStageNum As Integer = 0
             Dim currentStageProgress As Integer = 0 ' Progress of the current stage (0-100)
-            ' The /r and /f runs only schedule a check, so stage parsing is skipped and the result
-            ' text is replaced after parsing.
-            Dim isScheduled = (args = "/r" OrElse args = "/f")
 
             Do While Not pty.HasExited
                 Dim chunk As String = pty.Read()
