@@ -41,20 +41,24 @@ Partial Public Class frmMain
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
                                       Dim queryResult As String = ""
-                                      Dim psi As New ProcessStartInfo("repair-volume", "-scan -all")
+                                      ' Repair-Volume is a PowerShell cmdlet, so PowerShell runs
+                                      ' it on every volume; a volume that reports NoErrorsFound
+                                      ' prints nothing.
+                                      Dim psi As New ProcessStartInfo("powershell.exe", "-NoProfile -Command ""Get-Volume | Repair-Volume -Scan | Where-Object { $_ -ne 'NoErrorsFound' }""")
                                       ' UseShellExecute must be False for RedirectStandardOutput
                                       ' to be allowed.
                                       psi.UseShellExecute = False
                                       psi.RedirectStandardOutput = True
                                       psi.CreateNoWindow = True
 
-                                      Dim p As New Process() With {.StartInfo = psi}
-                                      p.Start()
-                                      ' Read all output before WaitForExit. Waiting first can
-                                      ' deadlock once the child fills the redirected pipe and
-                                      ' blocks on the write.
-                                      queryResult = p.StandardOutput.ReadToEnd()
-                                      p.WaitForExit()
+                                      Using p As New Process() With {.StartInfo = psi}
+                                          p.Start()
+                                          ' Read all output before WaitForExit. Waiting first can
+                                          ' deadlock once the child fills the redirected pipe and
+                                          ' blocks on the write.
+                                          queryResult = p.StandardOutput.ReadToEnd()
+                                          p.WaitForExit()
+                                      End Using
 
                                       Invoke(Sub() RemoveProgressBar(node))
 
@@ -220,7 +224,7 @@ Partial Public Class frmMain
 
                                       RegistryExtension.SetRegistry("HKEY_CLASSES_ROOT\exefile\shell\open\command", "", """%1"" %*")
                                       RegistryExtension.SetRegistry("HKEY_CLASSES_ROOT\Unknown\shell\openas", "", "Open with")
-                                      RegistryExtension.SetRegistry("HKEY_CLASSES_ROOT\Unknown\shell\openas", "command", "%SystemRoot%\system32\rundll32.exe shell32.dll,OpenAs_RunDLL %1")
+                                      RegistryExtension.SetRegistry("HKEY_CLASSES_ROOT\Unknown\shell\openas\command", "", "%SystemRoot%\system32\rundll32.exe shell32.dll,OpenAs_RunDLL %1")
                                       RegistryExtension.SetRegistry("HKEY_CLASSES_ROOT\Directory\shell", "", "")
                                       RegistryExtension.SetRegistry("HKEY_CLASSES_ROOT\Directory\shell\explore\command", "", "explorer /idlist,%I,%L")
 
@@ -243,11 +247,10 @@ Partial Public Class frmMain
                                       Invoke(Sub() UpdateProgressBar(node, 75, Nothing))
 
                                       ' value still holds the reading taken before the reset
-                                      ' above, so a policy found set is reported as fixed.
-                                      ' String.Compare ranks Nothing below "0", so a missing key
-                                      ' also takes this branch. OpenWithIsShow alone is enough to
-                                      ' take it as well.
-                                      If String.Compare(value, "0") <> 0 OrElse RegistryExtension.OpenWithIsShow Then
+                                      ' above, so a policy found set is reported as fixed, by the
+                                      ' same test; a missing key is not set. OpenWithIsShow alone
+                                      ' is enough to take this branch as well.
+                                      If (value <> "" AndAlso value <> "0") OrElse RegistryExtension.OpenWithIsShow Then
                                           ShellExecute.SetTaskBarOrStartMenuAsDefault()
                                           Invoke(Sub() RemoveProgressBar(node))
                                           Appendlog("Explorer shell check: Problem detected and fixed.")
