@@ -52,9 +52,9 @@ Module Module_FixFileAssociations
             Dim extKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("." & fileType.FileExtension)
             If extKey Is Nothing Then Return False
             ' A missing default value reads as "", so an extension with no type name counts as
-            ' broken.
+            ' broken. The type name comparison ignores case, as Windows does (Msi.Package).
             Dim typeValue As String = extKey.GetValue("", "").ToString()
-            If String.IsNullOrEmpty(typeValue) OrElse typeValue <> fileType.TypeFile Then
+            If String.IsNullOrEmpty(typeValue) OrElse typeValue.ToLower() <> fileType.TypeFile.ToLower() Then
                 extKey.Close()
                 Return False
             End If
@@ -89,7 +89,7 @@ Module Module_FixFileAssociations
 
                 Dim expectedIcon = Environment.ExpandEnvironmentVariables(fileType.DefaultIcon)
                 If Not String.IsNullOrEmpty(iconValue) Then
-                    Dim tempExp As Boolean = iconValue.ToLower() = expectedIcon.ToLower()
+                    If iconValue.ToLower() <> expectedIcon.ToLower() Then Return False
                 End If
             End If
 
