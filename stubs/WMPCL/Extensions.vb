@@ -1,5 +1,5 @@
-' Stand-in for WMPCL (continued): the helpers that only frmMain.3.vb calls, each with the plainest
-' body that does what its name says.
+' Stand-in for WMPCL (continued): the helpers that only frmMain.AsyncChecks.vb calls, each with the
+' plainest body that does what its name says.
 Imports System.IO
 Imports System.Net
 Imports System.Net.NetworkInformation

@@ -11,7 +11,7 @@ Partial Public Class frmMain
     Inherits Form
 
     ''' <summary>
-    ''' The row whose job is running; the jobs of frmMain.Core2.vb read it.
+    ''' The row whose job is running; the jobs of frmMain.ShellAndPermissionJobs.vb read it.
     ''' </summary>
     Private currentNode As Node
 
