@@ -419,7 +419,7 @@ Partial Public Class frmMain
                           UpdateProgressBar(node, 10, strStoppingServices)
                       End Sub)
 
-            Dim ctrl As ServiceController = New ServiceControllerExtended.ServiceControllerEx("winmgmt")
+            Dim ctrl As New ServiceController("winmgmt")
             ' The service is stopped before the repository files are deleted, so the running
             ' service does not keep them open.
             ctrl.Stop()
@@ -461,7 +461,7 @@ Partial Public Class frmMain
             Me.Invoke(Sub()
                           UpdateProgressBar(node, 50, strStartingServices)
                       End Sub)
-            Dim ctrl As ServiceController = New ServiceControllerExtended.ServiceControllerEx("winmgmt")
+            Dim ctrl As New ServiceController("winmgmt")
             ctrl.Start()
             ctrl.WaitForStatus(ServiceControllerStatus.Running, serviceWaitTimeout)
         Catch ex As Exception

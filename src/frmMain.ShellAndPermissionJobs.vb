@@ -2,7 +2,6 @@ Imports System.ServiceProcess
 Imports System.Threading
 Imports DevComponents.AdvTree
 Imports DevComponents.DotNetBar
-Imports ServiceControllerEx
 
 
 Partial Public Class frmMain
