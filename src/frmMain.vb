@@ -7,8 +7,6 @@ Imports DevComponents.DotNetBar
 Imports DevComponents.DotNetBar.Controls
 Imports Microsoft.Win32
 Imports WMPCL.MyClsIcon
-Imports _1_ClickFixer.MyClsComputerRepair
-Imports _1_ClickFixer.MyClsRegistryRestore
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class frmMain
