@@ -35,17 +35,17 @@ Partial Public Class frmMain
 
             AppendLog(strCheckingExplorerShell)
 
-            Dim zero = ExplorerFixService.DetectAndFix()
+            Dim result = ExplorerFixService.DetectAndFix()
 
             'Log it
 
-            For Each item In zero.DetectedIssues
+            For Each item In result.DetectedIssues
 
                 AppendLog("  " & item)
 
             Next
 
-            For Each item In zero.Advisories
+            For Each item In result.Advisories
 
                 AppendLog("  ! " & item)
 
@@ -53,7 +53,7 @@ Partial Public Class frmMain
 
             ' The fix message is logged whenever anything was fixed, even if advisories or unfixed
             ' issues remain.
-            If zero.FixCount > 0 Then
+            If result.FixCount > 0 Then
 
                 AppendLog(strFixedExplorerShellIssues)
 
@@ -63,13 +63,13 @@ Partial Public Class frmMain
             ' never keeps a running bar.
             Invoke(Sub() RemoveProgressBar(currentNode))
 
-            If Not zero.HasIssues Then
+            If Not result.HasIssues Then
 
                 'Healthy:
 
                 Return (True, strExplorerShellHealthy)
 
-            ElseIf zero.FixCount > 0 Then
+            ElseIf result.FixCount > 0 Then
 
                 'Repaired something (with or without advisories)
 
@@ -79,7 +79,7 @@ Partial Public Class frmMain
 
                 'Only advisories or scan errors, no actual fix was possible
 
-                Dim totalItems As Integer = zero.DetectedIssues.Count + zero.Advisories.Count
+                Dim totalItems As Integer = result.DetectedIssues.Count + result.Advisories.Count
 
                 ' Issues and advisories are counted together: 2 detected issues and 1 advisory
                 ' report 3.
@@ -107,9 +107,9 @@ Partial Public Class frmMain
             Invoke(Sub() UpdateNodeStatus(currentNode, strCheckingFileAssociations))
 
 
-            Dim zero = Module_FixFileAssociations.DetectAndFixFileAssociations(AddressOf AppendLog)
+            Dim result = Module_FixFileAssociations.DetectAndFixFileAssociations(AddressOf AppendLog)
 
-            If zero.Item1 = 0 Then
+            If result.Item1 = 0 Then
 
                 'No problems found/fixed
 
@@ -131,21 +131,21 @@ Partial Public Class frmMain
             Dim returnString As String = ""
 
             ' All found problems were fixed, so only the count is shown.
-            If zero.Item2 = zero.Item1 Then
+            If result.Item2 = result.Item1 Then
 
-                returnString = String.Format(strFixedFileAssociationErrors, zero.Item2)
+                returnString = String.Format(strFixedFileAssociationErrors, result.Item2)
 
-            ElseIf zero.Item2 > 0 Then
+            ElseIf result.Item2 > 0 Then
 
                 ' On a partial fix the same message shows fixed/found: 3 fixed out of 5 found
                 ' reads "3/5".
-                returnString = String.Format(strFixedFileAssociationErrors, String.Format("{0}/{1}", zero.Item2, zero.Item1))
+                returnString = String.Format(strFixedFileAssociationErrors, String.Format("{0}/{1}", result.Item2, result.Item1))
 
             Else
 
                 'Problems found but not fixed
 
-                returnString = String.Format(strDetectedFileAssociationErrors, zero.Item1)
+                returnString = String.Format(strDetectedFileAssociationErrors, result.Item1)
 
             End If
 
@@ -168,13 +168,13 @@ Partial Public Class frmMain
 
             ' The callback switches the node to the repairing status, and the module decides when
             ' to call it. Here the log comes first and the callback second.
-            Dim zero = Module_FixFolderPermissions.DetectAndRepairFolderPermissions(AddressOf AppendLog, Sub()
+            Dim result = Module_FixFolderPermissions.DetectAndRepairFolderPermissions(AddressOf AppendLog, Sub()
 
-                                                                                                             Invoke(Sub() UpdateNodeStatus(currentNode, strRepairingFolderPermissions))
+                                                                                                               Invoke(Sub() UpdateNodeStatus(currentNode, strRepairingFolderPermissions))
 
-                                                                                                         End Sub)
+                                                                                                           End Sub)
 
-            If zero.Item1 = 0 Then
+            If result.Item1 = 0 Then
 
                 'No problems found/fixed
 
@@ -189,19 +189,19 @@ Partial Public Class frmMain
 
             Dim returnString As String = ""
 
-            If zero.Item2 = zero.Item1 Then
+            If result.Item2 = result.Item1 Then
 
-                returnString = String.Format(strFixedFolderPermissions, zero.Item2)
+                returnString = String.Format(strFixedFolderPermissions, result.Item2)
 
-            ElseIf zero.Item2 > 0 Then
+            ElseIf result.Item2 > 0 Then
 
-                returnString = String.Format(strFixedFolderPermissions, String.Format("{0}/{1}", zero.Item2, zero.Item1))
+                returnString = String.Format(strFixedFolderPermissions, String.Format("{0}/{1}", result.Item2, result.Item1))
 
             Else
 
                 'Problems found but not fixed
 
-                returnString = String.Format(strDetectedFolderPermissionsErrors, zero.Item1)
+                returnString = String.Format(strDetectedFolderPermissionsErrors, result.Item1)
 
             End If
 
@@ -224,13 +224,13 @@ Partial Public Class frmMain
 
             ' This module takes the status callback first and the log second, the reverse of the
             ' folder module, so keep each call's argument order as is.
-            Dim zero = Module_FixRegistryPermissions.DetectAndRepairRegistryPermissions(Sub()
+            Dim result = Module_FixRegistryPermissions.DetectAndRepairRegistryPermissions(Sub()
 
-                                                                                            Invoke(Sub() UpdateNodeStatus(currentNode, strRepairingRegistryPermissions))
+                                                                                              Invoke(Sub() UpdateNodeStatus(currentNode, strRepairingRegistryPermissions))
 
-                                                                                        End Sub, AddressOf AppendLog)
+                                                                                          End Sub, AddressOf AppendLog)
 
-            If zero.Item1 = 0 Then
+            If result.Item1 = 0 Then
 
                 'No problems found/fixed
 
@@ -245,19 +245,19 @@ Partial Public Class frmMain
 
             Dim returnString As String = ""
 
-            If zero.Item2 = zero.Item1 Then
+            If result.Item2 = result.Item1 Then
 
-                returnString = String.Format(strFixedRegistryPermissions, zero.Item2)
+                returnString = String.Format(strFixedRegistryPermissions, result.Item2)
 
-            ElseIf zero.Item2 > 0 Then
+            ElseIf result.Item2 > 0 Then
 
-                returnString = String.Format(strFixedRegistryPermissions, String.Format("{0}/{1}", zero.Item2, zero.Item1))
+                returnString = String.Format(strFixedRegistryPermissions, String.Format("{0}/{1}", result.Item2, result.Item1))
 
             Else
 
                 'Problems found but not fixed
 
-                returnString = String.Format(strDetectedRegistryPermissionsErrors, zero.Item1)
+                returnString = String.Format(strDetectedRegistryPermissionsErrors, result.Item1)
 
             End If
 
