@@ -121,7 +121,7 @@ Partial Public Class frmMain
             Invoke(Sub() SetProgressBar(Node, 0, strScanning))
 
             Dim strOutput As String = ""
-            Dim blIsSystemDrive As Boolean = False
+            Dim blHasErrors As Boolean = False
             Dim iStage As Integer = 0
             RunChkdskWithConPty("/scan", Sub(progress As Integer, displayText As String, stageNum As Integer)
                                              iStage = stageNum
@@ -136,13 +136,13 @@ Partial Public Class frmMain
                                                         End If
                                                         UpdateProgressBar(Node, progress, displayText)
                                                     End Sub)
-                                         End Sub, strOutput, blIsSystemDrive)
+                                         End Sub, strOutput, blHasErrors)
 
             Invoke(Sub() RemoveProgressBar(Node))
 
-            ' When RunChkdskWithConPty sets blIsSystemDrive during the scan, a /f run follows.
+            ' When RunChkdskWithConPty sets blHasErrors during the scan, a /f run follows.
             ' Its output, not the scan output, becomes the result message.
-            If blIsSystemDrive Then
+            If blHasErrors Then
                 AppendLog("CHKDSK found file system issues. Starting repair.")
                 Invoke(Sub() UpdateNodeStatus(Node, strRepairingDisk))
 
@@ -151,7 +151,7 @@ Partial Public Class frmMain
                 RunChkdskWithConPty("/f", Sub(progress As Integer, displayText As String, stageNum As Integer)
                                               iRepairStage = stageNum
                                               Invoke(Sub() UpdateNodeStatus(Node, displayText))
-                                          End Sub, strRepairOutput, blIsSystemDrive)
+                                          End Sub, strRepairOutput, blHasErrors)
 
                 AppendLog(String.Format("CHKDSK repair result: {0}", strRepairOutput))
                 Return (True, strRepairOutput)
@@ -230,15 +230,15 @@ Partial Public Class frmMain
 
                 If DriveLetter.ToUpper() = "C" Then
                     Dim strOutput2 As String = ""
-                    Dim bIsSystemDrive As Boolean = False
+                    Dim bHasErrors As Boolean = False
 
                     RunChkdskWithConPty("/f", Sub(iprogress As Integer, strProgressText As String, iStage As Integer)
                                                   Invoke(Sub() UpdateNodeStatus(Node, strProgressText))
-                                              End Sub, strOutput2, bIsSystemDrive)
+                                              End Sub, strOutput2, bHasErrors)
                     ' Drive C counts as repaired when the flag stays False or the output
                     ' mentions SCHEDULE or RESTART. A repair deferred to the next boot is
                     ' therefore reported as done.
-                    If Not bIsSystemDrive OrElse
+                    If Not bHasErrors OrElse
                         strOutput2.ToUpper().Contains("SCHEDULE") OrElse
                         strOutput2.ToUpper().Contains("RESTART") Then
 
