@@ -19,15 +19,15 @@ Partial Public Class frmMain
     Private Async Function RunChkdskAsync(ByVal node As DevComponents.AdvTree.Node) As Task(Of (Boolean, String))
         Return Await Task.Run(Function()
                                   Try
-                                      Appendlog("Chkdsk scan started.")
+                                      AppendLog("Chkdsk scan started.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
                                       Invoke(Sub() RemoveProgressBar(node))
-                                      Appendlog("Chkdsk scan completed.")
+                                      AppendLog("Chkdsk scan completed.")
                                       Return (True, strNoProblemsFound)
 
                                   Catch ex As Exception
-                                      Appendlog($"Chkdsk scan failed: {ex.Message}")
+                                      AppendLog($"Chkdsk scan failed: {ex.Message}")
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Return (False, ex.Message)
                                   End Try
@@ -37,7 +37,7 @@ Partial Public Class frmMain
     Private Async Function RunCheckAllVolumesHealthAsync(ByVal node As DevComponents.AdvTree.Node) As Task(Of (Boolean, String))
         Return Await Task.Run(Function()
                                   Try
-                                      Appendlog("Checking all volumes health status.")
+                                      AppendLog("Checking all volumes health status.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
                                       Dim queryResult As String = ""
@@ -66,15 +66,15 @@ Partial Public Class frmMain
                                       ' Only empty output counts as healthy. Both outcomes return
                                       ' True.
                                       If String.IsNullOrEmpty(queryResult) Then
-                                          Appendlog("All volumes: Healthy")
+                                          AppendLog("All volumes: Healthy")
                                           Return (True, strAllVolumesHealthy)
                                       Else
-                                          Appendlog($"Volume scan result: {queryResult}")
+                                          AppendLog($"Volume scan result: {queryResult}")
                                           Return (True, strFixCompleted)
                                       End If
 
                                   Catch ex As Exception
-                                      Appendlog($"Volume health check failed: {ex.Message}")
+                                      AppendLog($"Volume health check failed: {ex.Message}")
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Return (False, ex.Message)
                                   End Try
@@ -84,7 +84,7 @@ Partial Public Class frmMain
     Private Async Function RunCheckNetworkAsync(ByVal node As DevComponents.AdvTree.Node) As Task(Of (Boolean, String))
         Return Await Task.Run(Function()
                                   Try
-                                      Appendlog("Checking network configuration.")
+                                      AppendLog("Checking network configuration.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
                                       Dim networkOK As Boolean = True
@@ -120,17 +120,17 @@ Partial Public Class frmMain
                                       Invoke(Sub() RemoveProgressBar(node))
 
                                       If networkOK Then
-                                          Appendlog("Network check: Connected normally.")
+                                          AppendLog("Network check: Connected normally.")
                                           Return (True, strNetworkHealthy)
                                       Else
-                                          Appendlog("Network check: Connected problem.")
+                                          AppendLog("Network check: Connected problem.")
                                           ' A connection problem is still a completed check and
                                           ' returns True. False is kept for exceptions.
                                           Return (True, strNoNetwork)
                                       End If
 
                                   Catch ex As Exception
-                                      Appendlog($"Network check failed: {ex.Message}")
+                                      AppendLog($"Network check failed: {ex.Message}")
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Return (False, ex.Message)
                                   End Try
@@ -140,7 +140,7 @@ Partial Public Class frmMain
     Private Async Function RunCheckFileAssociationsAsync(ByVal node As DevComponents.AdvTree.Node) As Task(Of (Boolean, String))
         Return Await Task.Run(Function()
                                   Try
-                                      Appendlog("File associations check started.")
+                                      AppendLog("File associations check started.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
                                       Dim shellPath As String = "shell"
@@ -189,7 +189,7 @@ Partial Public Class frmMain
                                       Dim fileAssociationsOK As Boolean = RegistryExtension.AllFileAssociationOK
                                       Dim checkRegistryOK As Boolean = RegistryExtension.CheckRegistry()
 
-                                      Appendlog($"File Association Status: {fileAssociationsOK}, Check Registry Result: {checkRegistryOK}")
+                                      AppendLog($"File Association Status: {fileAssociationsOK}, Check Registry Result: {checkRegistryOK}")
 
                                       Invoke(Sub() RemoveProgressBar(node))
 
@@ -197,15 +197,15 @@ Partial Public Class frmMain
                                       ' detected fault here returns False rather than a "fixed"
                                       ' message.
                                       If fileAssociationsOK AndAlso checkRegistryOK AndAlso allOK Then
-                                          Appendlog("File associations check: All associations are correct.")
+                                          AppendLog("File associations check: All associations are correct.")
                                           Return (True, strFixCompleted)
                                       Else
-                                          Appendlog("File associations check: Association errors detected.")
+                                          AppendLog("File associations check: Association errors detected.")
                                           Return (False, "File association errors detected.")
                                       End If
 
                                   Catch ex As Exception
-                                      Appendlog($"File associations check failed: {ex.Message}")
+                                      AppendLog($"File associations check failed: {ex.Message}")
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Return (False, ex.Message)
                                   End Try
@@ -215,7 +215,7 @@ Partial Public Class frmMain
     Private Async Function RunCheckExplorerShellAsync(ByVal node As DevComponents.AdvTree.Node) As Task(Of (Boolean, String))
         Return Await Task.Run(Function()
                                   Try
-                                      Appendlog("Explorer shell check started.")
+                                      AppendLog("Explorer shell check started.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
                                       Dim allOK As Boolean = True
@@ -239,7 +239,7 @@ Partial Public Class frmMain
                                           ' Writes 0 through the same key path that was read,
                                           ' turning the policy off for the current user only.
                                           Registry.SetValue("HKEY_CURRENT_USER\Software\Policies\Microsoft\Windows\System", "DisableRegistryTools", 0)
-                                          Appendlog("Registry fix: Enabled registry tools.")
+                                          AppendLog("Registry fix: Enabled registry tools.")
                                       End If
 
                                       Invoke(Sub() UpdateProgressBar(node, 50, Nothing))
@@ -253,16 +253,16 @@ Partial Public Class frmMain
                                       If (value <> "" AndAlso value <> "0") OrElse RegistryExtension.OpenWithIsShow Then
                                           ShellExecute.SetTaskBarOrStartMenuAsDefault()
                                           Invoke(Sub() RemoveProgressBar(node))
-                                          Appendlog("Explorer shell check: Problem detected and fixed.")
+                                          AppendLog("Explorer shell check: Problem detected and fixed.")
                                           Return (True, strFixCompleted)
                                       Else
                                           Invoke(Sub() RemoveProgressBar(node))
-                                          Appendlog("Explorer shell check: No issues detected.")
+                                          AppendLog("Explorer shell check: No issues detected.")
                                           Return (True, strNoProblemsFound)
                                       End If
 
                                   Catch ex As Exception
-                                      Appendlog($"Explorer shell check failed: {ex.Message}")
+                                      AppendLog($"Explorer shell check failed: {ex.Message}")
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Return (False, ex.Message)
                                   End Try
@@ -272,7 +272,7 @@ Partial Public Class frmMain
     Private Async Function RunCheckFolderPermissionsAsync(ByVal node As DevComponents.AdvTree.Node) As Task(Of (Boolean, String))
         Return Await Task.Run(Function()
                                   Try
-                                      Appendlog("Folder permissions check started.")
+                                      AppendLog("Folder permissions check started.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
                                       Dim strComputerName As String = System.Net.Dns.GetHostName
@@ -291,11 +291,11 @@ Partial Public Class frmMain
                                       Invoke(Sub() UpdateProgressBar(node, 90, Nothing))
 
                                       Invoke(Sub() RemoveProgressBar(node))
-                                      Appendlog("Folder permissions check completed.")
+                                      AppendLog("Folder permissions check completed.")
                                       Return (True, strFixCompleted)
 
                                   Catch ex As Exception
-                                      Appendlog($"Folder permissions check failed: {ex.Message}")
+                                      AppendLog($"Folder permissions check failed: {ex.Message}")
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Return (False, ex.Message)
                                   End Try
@@ -305,7 +305,7 @@ Partial Public Class frmMain
     Private Async Function RunCheckRegistryPermissionsAsync(ByVal node As DevComponents.AdvTree.Node) As Task(Of (Boolean, String))
         Return Await Task.Run(Function()
                                   Try
-                                      Appendlog("Registry permissions check started.")
+                                      AppendLog("Registry permissions check started.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
                                       ' Each probe's result is kept separately and only combined
@@ -328,15 +328,15 @@ Partial Public Class frmMain
                                       ' probe failed. A failed probe otherwise still returns True,
                                       ' with the fixed message.
                                       If (resultTempRegistry AndAlso resultTempSecurity AndAlso resultTempFolder) OrElse RegistryExtension.OpenWithIsShow Then
-                                          Appendlog("Registry permissions check: Normal.")
+                                          AppendLog("Registry permissions check: Normal.")
                                           Return (True, strRegistryPermissionsHealthy)
                                       Else
-                                          Appendlog("Registry permissions check: Problems detected.")
+                                          AppendLog("Registry permissions check: Problems detected.")
                                           Return (True, strFixCompleted)
                                       End If
 
                                   Catch ex As Exception
-                                      Appendlog($"Registry permissions check failed: {ex.Message}")
+                                      AppendLog($"Registry permissions check failed: {ex.Message}")
                                       Invoke(Sub() RemoveProgressBar(node))
                                       Return (False, ex.Message)
                                   End Try
