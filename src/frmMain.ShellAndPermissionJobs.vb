@@ -83,7 +83,7 @@ Partial Public Class frmMain
 
                 ' Issues and advisories are counted together: 2 detected issues and 1 advisory
                 ' report 3.
-                Return (True, String.Format(strDetectedExplorerShellNoFix, CType(totalItems, Object)))
+                Return (True, String.Format(strDetectedExplorerShellNoFix, totalItems))
 
             End If
 

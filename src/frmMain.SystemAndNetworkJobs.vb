@@ -170,7 +170,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Check and repair file system volume health status using chkdsk
     ''' </summary>
-    Private Function CheckFileSystemVolumeHealth(Node As DevComponents.AdvTree.Node) As Object
+    Private Function CheckFileSystemVolumeHealth(Node As DevComponents.AdvTree.Node) As (Success As Boolean, Message As String)
         Try
             AppendLog("Volume health scan started.")
             Invoke(Sub() UpdateNodeStatus(Node, strScanning))
