@@ -218,8 +218,6 @@ Partial Public Class frmMain
                                       AppendLog("Explorer shell check started.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
 
-                                      Dim allOK As Boolean = True
-
                                       Invoke(Sub() UpdateProgressBar(node, 10, Nothing))
 
                                       RegistryExtension.SetRegistry("HKEY_CLASSES_ROOT\exefile\shell\open\command", "", """%1"" %*")
@@ -274,9 +272,6 @@ Partial Public Class frmMain
                                   Try
                                       AppendLog("Folder permissions check started.")
                                       Invoke(Sub() SetProgressBar(node, 0, strScanning))
-
-                                      Dim strComputerName As String = System.Net.Dns.GetHostName
-                                      Dim allOK As Boolean = True
 
                                       ' The three steps run in order with fixed progress marks of
                                       ' 30, 60 and 90. An exception in any step skips the rest and

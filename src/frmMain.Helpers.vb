@@ -375,8 +375,7 @@ Partial Public Class frmMain
                 ' The wait is capped at 15 s: a wmic still running then means unhealthy. WMI counts
                 ' as healthy only with exit code 0 and a caption containing "Windows"; any
                 ' exception, such as wmic not being found, means unhealthy.
-                Dim exited = p.WaitForExit(15000)
-                If Not exited Then Return False
+                If Not p.WaitForExit(15000) Then Return False
                 Dim processOutput As String = p.StandardOutput.ReadToEnd()
                 Return p.ExitCode = 0 AndAlso processOutput.Contains("Windows")
             End Using
@@ -475,7 +474,7 @@ Partial Public Class frmMain
                       UpdateProgressBar(node, 70, strResetRepository)
                   End Sub)
         ' The reset may take up to 120 s.
-        Dim success_1 = RunWinmgmtCommand("/resetrepository", 120000)
+        RunWinmgmtCommand("/resetrepository", 120000)
 
         Threading.Thread.Sleep(3000)
 
@@ -564,7 +563,7 @@ Partial Public Class frmMain
     Private Sub StartNewLogSession()
         Try
             Dim logDirectory = GetLogDirectory()
-            Dim logDirInfo = Directory.CreateDirectory(logDirectory)
+            Directory.CreateDirectory(logDirectory)
             ' The file name has one-second resolution, for example
             ' 1ClickFixer_20240101_120000.log. A second session started within the same second
             ' reuses the name, and WriteAllText empties that file.

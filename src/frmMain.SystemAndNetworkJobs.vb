@@ -122,9 +122,7 @@ Partial Public Class frmMain
 
             Dim strOutput As String = ""
             Dim blHasErrors As Boolean = False
-            Dim iStage As Integer = 0
             RunChkdskWithConPty("/scan", Sub(progress As Integer, displayText As String, stageNum As Integer)
-                                             iStage = stageNum
                                              Invoke(Sub()
                                                         ' Stage 3, or stage 0 with zero progress, replaces
                                                         ' the progress bar with plain status text. Every
@@ -147,9 +145,7 @@ Partial Public Class frmMain
                 Invoke(Sub() UpdateNodeStatus(Node, strRepairingDisk))
 
                 Dim strRepairOutput As String = ""
-                Dim iRepairStage As Integer = 0
                 RunChkdskWithConPty("/f", Sub(progress As Integer, displayText As String, stageNum As Integer)
-                                              iRepairStage = stageNum
                                               Invoke(Sub() UpdateNodeStatus(Node, displayText))
                                           End Sub, strRepairOutput, blHasErrors)
 
